@@ -145,7 +145,13 @@ Public Class formMain
     End Sub
     Private Shared Sub resetPerms(dest As String)
 
-        Dim ax As FileSecurity = File.GetAccessControl(dest)
+        Dim ax As FileSecurity
+        Try
+            ax = File.GetAccessControl(dest)
+        Catch ex As PlatformNotSupportedException
+            ' No ACLs on this platform, so there is no inheritance to turn back on.
+            Exit Sub
+        End Try
         ' Turning protection off re-enables inherited rules from the parent folder. Explicit rules
         ' already on the item are kept.
         ax.SetAccessRuleProtection(False, False)
@@ -551,7 +557,7 @@ WHERE LOWER(clave) = LOWER(:sitio)", con)
                                         ' above zero. A row stored at 0 is never raised. The
                                         ' UPDATE raises every row whose key matches
                                         ' case-insensitively.
-                                        If dt(0)(0) > 0 Then
+                                        If dt.Rows(0)(0) > 0 Then
                                             upd.Parameters.Add(":sitio", versiones(x))
                                             upd.ExecuteNonQuery()
                                         End If
@@ -601,7 +607,7 @@ WHERE LOWER(clave) = LOWER(:sitio)", con)
                                     Using oda As New OracleDataAdapter(sup)
                                         Using dt As New DataTable
                                             oda.Fill(dt)
-                                            If dt(0)(0) > 0 Then
+                                            If dt.Rows(0)(0) > 0 Then
                                                 upd.Parameters.Add(":sitio", versiones(x))
                                                 upd.ExecuteNonQuery()
                                             End If

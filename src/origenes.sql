@@ -1,0 +1,4 @@
+CREATE TABLE origenes (
+    clave       VARCHAR(100) NOT NULL,
+    version_app INTEGER      NOT NULL
+);
