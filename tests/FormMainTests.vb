@@ -15,6 +15,13 @@ Public Class FormMainTests
     Private ReadOnly shown As New List(Of String)
     Private answer As InformationBoxResult = InformationBoxResult.OK
 
+    Shared Sub New()
+        ' libgdiplus opens and closes the X display as it starts, and WinForms opens it right after;
+        ' Xvfb now and then drops a connection opened just as another closes, so start it apart.
+        Drawing.Graphics.FromImage(New Drawing.Bitmap(1, 1)).Dispose()
+        Thread.Sleep(100)
+    End Sub
+
     Public Sub New()
         Directory.SetCurrentDirectory(Directory.CreateDirectory(work).FullName)
         SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
@@ -65,9 +72,17 @@ Public Class FormMainTests
         File.WriteAllText(Path.Combine(work, "built", site, "web.config"), "new config")
     End Sub
 
+    ''' <summary>Raises a control's event as the user's click or double-click does.</summary>
+    Private Shared Sub Raise(control As Control, handler As String)
+        GetType(Control).GetMethod(handler, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(control, {EventArgs.Empty})
+    End Sub
+
     ''' <summary>Clicks the site's button and pumps messages until the publish has ended.</summary>
     Private Shared Sub Publish(form As formMain, site As String)
-        form.flpSitios.Controls.Cast(Of Button).First(Function(b) b.Text = site).PerformClick()
+        ' Hidden while the publish runs: its worker thread sets the progress bar and label, and
+        ' Mono painting them on this thread at the same time now and then corrupts native memory.
+        form.Hide()
+        Raise(form.flpSitios.Controls.Cast(Of Button).First(Function(b) b.Text = site), "OnClick")
         Dim limit = DateTime.Now.AddSeconds(30)
         While CBool(form.Tag) AndAlso DateTime.Now < limit
             Application.DoEvents()
@@ -122,17 +137,15 @@ Public Class FormMainTests
                                          picker.SelectedFolder = chosen
                                          Return result
                                      End Function
-        Dim doubleClick = Sub(box As TextBox) GetType(Control).GetMethod("OnDoubleClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(box, {EventArgs.Empty})
-
         chosen = Directory.CreateDirectory(Path.Combine(work, "destino")).FullName
-        doubleClick(form.tbDestino)
+        Raise(form.tbDestino, "OnDoubleClick")
         chosen = Directory.CreateDirectory(Path.Combine(work, "respaldo")).FullName
-        doubleClick(form.tbBack)
+        Raise(form.tbBack, "OnDoubleClick")
         Assert.Equal(Path.Combine(work, "destino"), form.tbDestino.Text)
         Assert.Equal(Path.Combine(work, "respaldo"), form.tbBack.Text)
 
         result = DialogResult.Cancel
-        doubleClick(form.tbDestino)
+        Raise(form.tbDestino, "OnDoubleClick")
         Assert.Equal(Path.Combine(work, "destino"), form.tbDestino.Text)
     End Sub
 
