@@ -62,11 +62,11 @@ Public Class FormMainTests
 
     ''' <summary>A live site with old files and a build with files, a subfolder and web.config.</summary>
     Private Sub MakeSite(site As String)
-        Directory.CreateDirectory(Path.Combine(work, "live", site, "oldsub"))
+        Directory.CreateDirectory(Live(site, "oldsub"))
         Directory.CreateDirectory(Path.Combine(work, "built", site, "bin"))
-        File.WriteAllText(Path.Combine(work, "live", site, "old.txt"), "old")
-        File.WriteAllText(Path.Combine(work, "live", site, "oldsub", "a.txt"), "old")
-        File.WriteAllText(Path.Combine(work, "live", site, "web.config"), "old config")
+        File.WriteAllText(Live(site, "old.txt"), "old")
+        File.WriteAllText(Live(site, "oldsub", "a.txt"), "old")
+        File.WriteAllText(Live(site, "web.config"), "old config")
         File.WriteAllText(Path.Combine(work, "built", site, "index.html"), "new")
         File.WriteAllText(Path.Combine(work, "built", site, "bin", "app.dll"), "new")
         File.WriteAllText(Path.Combine(work, "built", site, "web.config"), "new config")
