@@ -32,14 +32,16 @@ Public Class formMain
         Dim machineName As String
 
         machineName = String.Empty
-        For Each app As ApplicationPool In mngr.ApplicationPools
-            If String.IsNullOrEmpty(app.Name) = False Then
-                If Not result.ContainsKey(app.Name) Then
-                    result.Add(app.Name, String.Empty)
+        Using mngr
+            For Each app As ApplicationPool In mngr.ApplicationPools
+                If String.IsNullOrEmpty(app.Name) = False Then
+                    If Not result.ContainsKey(app.Name) Then
+                        result.Add(app.Name, String.Empty)
+                    End If
+                    result.Item(app.Name) = app.State.ToString
                 End If
-                result.Item(app.Name) = app.State.ToString
-            End If
-        Next
+            Next
+        End Using
         Return result
     End Function
     Private Sub formMain_Load(sender As Object, e As EventArgs) Handles MyBase.Load
@@ -81,7 +83,7 @@ Public Class formMain
             End If
 
 
-            For Each btn As Button In flpSitios.Controls()
+            For Each btn As Button In flpSitios.Controls.Cast(Of Button).ToArray()
                 RemoveHandler btn.Click, AddressOf btSitio_click
                 flpSitios.Controls.Remove(btn)
                 btn.Parent = Nothing
@@ -166,7 +168,7 @@ Public Class formMain
     ''' </summary>
     Private Function killw3wp() As List(Of String)
         Dim result As New List(Of String)
-        For Each proc As Process In Process.GetProcessesByName("w3wp.exe")
+        For Each proc As Process In Process.GetProcessesByName("w3wp")
             Try
                 proc.Kill()
                 proc.WaitForExit()
@@ -243,12 +245,13 @@ Public Class formMain
                     Exit Sub
                 End If
 
+                Try
                 Await Task.Run(
                     Sub()
                         If Not coprespaldo Then
 
-                            lbProg.Text = "Limpiando Backup"
-                            pbProg.Value = 0
+                            Me.Invoke(Sub() lbProg.Text = "Limpiando Backup")
+                            Me.Invoke(Sub() pbProg.Value = 0)
                             ' The backup holds only the latest publish of this site, because its
                             ' previous contents are wiped before the live site is moved in.
                             If Directory.Exists(back) Then
@@ -265,9 +268,9 @@ Public Class formMain
                             End If
 
                         'Matar el/los App pools correspondientes
-                        Dim mngr As New ServerManager()
+                        Using mngr As New ServerManager()
 
-                        For Each pname As String In lbPools.SelectedItems
+                        For Each pname As String In Me.Invoke(Function() lbPools.SelectedItems.Cast(Of String).ToArray())
                             Dim ap As ApplicationPool = mngr.ApplicationPools(pname)
                             Try
 
@@ -289,8 +292,8 @@ Public Class formMain
 
                             'copiar la actual a backup
                             Dim problemas As List(Of String) = New List(Of String)
-                            lbProg.Text = "moviendo a backup"
-                            pbProg.Value = 10
+                            Me.Invoke(Sub() lbProg.Text = "moviendo a backup")
+                            Me.Invoke(Sub() pbProg.Value = 10)
                             dinfo = New DirectoryInfo(dest)
                             For Each fi As FileInfo In dinfo.GetFiles()
                                 ' web.config, .rpt files under a reportes folder, and anything
@@ -309,12 +312,12 @@ Public Class formMain
                                         problemas = killw3wp()
                                         If problemas?.Count > 0 Then
 
-                                            InformationBox.Show($"No se pudieron matar todas las instancias de w3wp.exe.
+                                            Me.Invoke(Sub() InformationBox.Show($"No se pudieron matar todas las instancias de w3wp.exe.
             haga click en Aceptar para continuar.
             Detalles: {String.Join(vbLf, problemas)}",
                                                           "Error",
                                                           "", "", InformationBoxInitialization.FromScopeAndParameters,
-                                                          InformationBoxButtons.OK, InformationBoxIcon.Error)
+                                                          InformationBoxButtons.OK, InformationBoxIcon.Error))
                                         End If
                                         Try
                                             fi.TryToMoveTo(Path.Combine(back, fi.Name), 50, 10)
@@ -322,12 +325,12 @@ Public Class formMain
                                             problemas = killw3wp()
                                             If problemas?.Count > 0 Then
 
-                                                InformationBox.Show($"No se pudieron matar todas las instancias de w3wp.exe.
+                                                Me.Invoke(Sub() InformationBox.Show($"No se pudieron matar todas las instancias de w3wp.exe.
             haga click en Aceptar para continuar.
             Detalles: {String.Join(vbLf, problemas)}",
                                                           "Error",
                                                           "", "", InformationBoxInitialization.FromScopeAndParameters,
-                                                          InformationBoxButtons.OK, InformationBoxIcon.Error)
+                                                          InformationBoxButtons.OK, InformationBoxIcon.Error))
                                             End If
 
                                                 Try
@@ -336,12 +339,12 @@ Public Class formMain
                                                     problemas = killw3wp()
                                                     If problemas?.Count > 0 Then
 
-                                                        InformationBox.Show($"No se pudieron matar todas las instancias de w3wp.exe.
+                                                        Me.Invoke(Sub() InformationBox.Show($"No se pudieron matar todas las instancias de w3wp.exe.
             haga click en Aceptar para continuar.
             Detalles: {String.Join(vbLf, problemas)}",
                                                           "Error",
                                                           "", "", InformationBoxInitialization.FromScopeAndParameters,
-                                                          InformationBoxButtons.OK, InformationBoxIcon.Error)
+                                                          InformationBoxButtons.OK, InformationBoxIcon.Error))
                                                 End If
 
                                                     Try
@@ -361,8 +364,8 @@ Public Class formMain
                                     End If
                                 End If
                             Next
-                            lbProg.Text = "moviendo a backup"
-                            pbProg.Value = 20
+                            Me.Invoke(Sub() lbProg.Text = "moviendo a backup")
+                            Me.Invoke(Sub() pbProg.Value = 20)
                             For Each di As DirectoryInfo In dinfo.GetDirectories()
                                 Try
                                     ' The reportes and Historia folders stay in the live site and
@@ -374,12 +377,12 @@ Public Class formMain
                                     problemas = killw3wp()
                                     If problemas?.Count > 0 Then
 
-                                        InformationBox.Show($"No se pudieron matar todas las instancias de w3wp.exe.
+                                        Me.Invoke(Sub() InformationBox.Show($"No se pudieron matar todas las instancias de w3wp.exe.
             haga click en Aceptar para continuar.
             Detalles: {String.Join(vbLf, problemas)}",
                                                           "Error",
                                                           "", "", InformationBoxInitialization.FromScopeAndParameters,
-                                                          InformationBoxButtons.OK, InformationBoxIcon.Error)
+                                                          InformationBoxButtons.OK, InformationBoxIcon.Error))
                                 End If
 
                                 Try
@@ -388,12 +391,12 @@ Public Class formMain
                                         problemas = killw3wp()
                                         If problemas?.Count > 0 Then
 
-                                            InformationBox.Show($"No se pudieron matar todas las instancias de w3wp.exe.
+                                            Me.Invoke(Sub() InformationBox.Show($"No se pudieron matar todas las instancias de w3wp.exe.
             haga click en Aceptar para continuar.
             Detalles: {String.Join(vbLf, problemas)}",
                                                           "Error",
                                                           "", "", InformationBoxInitialization.FromScopeAndParameters,
-                                                          InformationBoxButtons.OK, InformationBoxIcon.Error)
+                                                          InformationBoxButtons.OK, InformationBoxIcon.Error))
                                         End If
                                         Try
                                             di.TryToMoveTo(Path.Combine(back, di.Name), 100, 10)
@@ -401,12 +404,12 @@ Public Class formMain
                                             problemas = killw3wp()
                                             If problemas?.Count > 0 Then
 
-                                                InformationBox.Show($"No se pudieron matar todas las instancias de w3wp.exe.
+                                                Me.Invoke(Sub() InformationBox.Show($"No se pudieron matar todas las instancias de w3wp.exe.
             haga click en Aceptar para continuar.
             Detalles: {String.Join(vbLf, problemas)}",
                                                           "Error",
                                                           "", "", InformationBoxInitialization.FromScopeAndParameters,
-                                                          InformationBoxButtons.OK, InformationBoxIcon.Error)
+                                                          InformationBoxButtons.OK, InformationBoxIcon.Error))
                                         End If
 
                                             Try
@@ -422,22 +425,22 @@ Public Class formMain
                         Else
                             Directory.CreateDirectory(dest)
                         End If
-                        lbProg.Text = "moviendo a backup"
-                        pbProg.Value = 40
+                        Me.Invoke(Sub() lbProg.Text = "moviendo a backup")
+                        Me.Invoke(Sub() pbProg.Value = 40)
                         ' fallados counts only backup moves that failed all four attempts. The
                         ' modal dialog pauses the work until the user moves the leftover files by
                         ' hand, and publishing continues after OK either way.
                         If fallados > 0 Then
-                            InformationBox.Show($"No se pudieron mover todos los archivos de:
+                            Me.Invoke(Sub() InformationBox.Show($"No se pudieron mover todos los archivos de:
             {dest} a {back} 
             mueva los archivos faltantes y haga click en Aceptar para continuar",
                                         "Alerta",
                                         "", "", InformationBoxInitialization.FromScopeAndParameters,
-                                        InformationBoxButtons.OK, InformationBoxIcon.Warning)
+                                        InformationBoxButtons.OK, InformationBoxIcon.Warning))
                         End If
 
                         Try
-                            lbProg.Text = "publicando"
+                            Me.Invoke(Sub() lbProg.Text = "publicando")
                             dinfo = New DirectoryInfo(pubb)
 
                             For Each fi As FileInfo In dinfo.GetFiles()
@@ -455,27 +458,27 @@ Public Class formMain
                                 ' inheritance turned back on.
                                 resetPerms(Path.Combine(dest, fi.Name))
                             Next
-                            pbProg.Value = 55
+                            Me.Invoke(Sub() pbProg.Value = 55)
                             For Each di As DirectoryInfo In dinfo.GetDirectories()
                                 di.TryToMoveTo(Path.Combine(dest, di.Name), 50, 10)
                                 resetPerms(Path.Combine(dest, di.Name))
                             Next
-                            pbProg.Value = 95
+                            Me.Invoke(Sub() pbProg.Value = 95)
                             resetPerms(dest)
-                            pbProg.Value = 100
-                            lbProg.Text = "progreso"
+                            Me.Invoke(Sub() pbProg.Value = 100)
+                            Me.Invoke(Sub() lbProg.Text = "progreso")
                         Catch
                             ' Any exception stops publishing the remaining items, but the selected
                             ' pools are still started afterwards.
-                            InformationBox.Show($"No se pudieron publicar todos los archivos de:
+                            Me.Invoke(Sub() InformationBox.Show($"No se pudieron publicar todos los archivos de:
             {pubb} a {dest} 
             mueva los archivos faltantes y haga click en Aceptar para continuar",
                                         "Alerta",
                                         "", "", InformationBoxInitialization.FromScopeAndParameters,
-                                        InformationBoxButtons.OK, InformationBoxIcon.Warning)
+                                        InformationBoxButtons.OK, InformationBoxIcon.Warning))
                     End Try
                     'return pools
-                    For Each pname As String In lbPools.SelectedItems
+                    For Each pname As String In Me.Invoke(Function() lbPools.SelectedItems.Cast(Of String).ToArray())
                         Dim ap As ApplicationPool = mngr.ApplicationPools(pname)
                         Try
                             ' Every selected pool that is not running is started, including one
@@ -487,7 +490,8 @@ Public Class formMain
                         Catch
                         End Try
                     Next
-                    pbProg.Value = 100
+                    Me.Invoke(Sub() pbProg.Value = 100)
+                    End Using
                 End If
 
                 ' The site is removed from publicados.json even if some files could not be moved,
@@ -522,12 +526,12 @@ Public Class formMain
 
 
             Catch ex As Exception
-                InformationBox.Show($"se intentó encriptar las conecciones en web.config, comando:
+                Me.Invoke(Sub() InformationBox.Show($"se intentó encriptar las conecciones en web.config, comando:
             {scmd}
             favor de verificar, correr, datos adicionales: {ex.Message}",
                                       "Alerta",
                                       "", "", InformationBoxInitialization.FromScopeAndParameters,
-                                      InformationBoxButtons.OK, InformationBoxIcon.Warning)
+                                      InformationBoxButtons.OK, InformationBoxIcon.Warning))
             End Try
             ' x is the untrimmed button text and must match the part before ":" exactly, including
             ' case, for the version to be raised.
@@ -573,12 +577,12 @@ WHERE LOWER(clave) = LOWER(:sitio)", con)
                     ' descriptor instead of the "sitiosdb" alias. If the first attempt failed
                     ' after its UPDATE had run, this attempt raises the version a second time.
                     Try
-                        InformationBox.Show($"Error en primer intento de actualizar la version de la aplicacion
+                        Me.Invoke(Sub() InformationBox.Show($"Error en primer intento de actualizar la version de la aplicacion
 {x} en la tabla concentrador.origenes {ex.Message}
 se intentara con cadena hardcoded",
                                   "Advertencia",
                                   "", "", InformationBoxInitialization.FromScopeAndParameters,
-                                  InformationBoxButtons.OK, InformationBoxIcon.Warning)
+                                  InformationBoxButtons.OK, InformationBoxIcon.Warning))
                         Dim ocbud = New OracleConnectionStringBuilder()
                         ocbud.DataSource = "(DESCRIPTION =
     (ADDRESS_LIST =
@@ -620,12 +624,12 @@ WHERE LOWER(clave) = LOWER(:sitio)", con)
                         ocbud = Nothing
 
                     Catch ex1 As Exception
-                        InformationBox.Show($"No se pudo actualizar la version de la aplicacion
+                        Me.Invoke(Sub() InformationBox.Show($"No se pudo actualizar la version de la aplicacion
 {x} en la tabla concentrador.origenes {ex1.Message}
 Puede si asi lo desea Actualizarla Manualmente",
                                       "Alerta",
                                       "", "", InformationBoxInitialization.FromScopeAndParameters,
-                                      InformationBoxButtons.OK, InformationBoxIcon.Warning)
+                                      InformationBoxButtons.OK, InformationBoxIcon.Warning))
 
                     End Try
 
@@ -633,6 +637,14 @@ Puede si asi lo desea Actualizarla Manualmente",
             End If
 
                     End Sub)
+                Catch ex As Exception
+                    ' An error that nothing in the work handles, such as a file in the backup that
+                    ' cannot be deleted, stops the publish here; the controls are enabled again below.
+                    InformationBox.Show($"No se pudo publicar {pubb} a {dest}: {ex.Message}",
+                              "Error",
+                              "", "", InformationBoxInitialization.FromScopeAndParameters,
+                              InformationBoxButtons.OK, InformationBoxIcon.Error)
+                End Try
 
                 ' Controls are re-enabled and Tag is cleared only after the background work ends.
                 ' Reloading then rebuilds the buttons from the shortened list.

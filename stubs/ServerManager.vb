@@ -17,6 +17,8 @@ Namespace Microsoft.Web.Administration
     End Enum
 
     Public Class ServerManager
+        Implements IDisposable
+
         Private Shared ReadOnly Property PoolsFile As String
             Get
                 Return If(Environment.GetEnvironmentVariable("IIS_POOLS"), "pools.json")
@@ -42,6 +44,10 @@ Namespace Microsoft.Web.Administration
                 Return result
             End Get
         End Property
+
+        ''' <summary>Nothing to release: the pools file is read and written on each call.</summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
     End Class
 
     Public Class ApplicationPoolCollection

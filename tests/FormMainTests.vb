@@ -25,9 +25,11 @@ Public Class FormMainTests
     Public Sub New()
         Directory.SetCurrentDirectory(Directory.CreateDirectory(work).FullName)
         SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
+        Control.CheckForIllegalCrossThreadCalls = True
+        Dim ui = Thread.CurrentThread
         InformationBox.Answer = Function(text, title)
                                     SyncLock shown
-                                        shown.Add(text)
+                                        shown.Add(If(Thread.CurrentThread Is ui, text, "off the UI thread: " & text))
                                     End SyncLock
                                     Return answer
                                 End Function
@@ -79,9 +81,6 @@ Public Class FormMainTests
 
     ''' <summary>Clicks the site's button and pumps messages until the publish has ended.</summary>
     Private Shared Sub Publish(form As formMain, site As String)
-        ' Hidden while the publish runs: its worker thread sets the progress bar and label, and
-        ' Mono painting them on this thread at the same time now and then corrupts native memory.
-        form.Hide()
         Raise(form.flpSitios.Controls.Cast(Of Button).First(Function(b) b.Text = site), "OnClick")
         Dim limit = DateTime.Now.AddSeconds(30)
         While CBool(form.Tag) AndAlso DateTime.Now < limit
@@ -193,6 +192,26 @@ Public Class FormMainTests
         Assert.True(File.Exists(Live("ventas", "old.txt")))
         Assert.False(Directory.Exists(Back("ventas")))
         Assert.Equal(Pools, File.ReadAllText("pools.json"))
+
+        ' A file where the site's backup folder goes: the publish stops with an error, and the
+        ' form is usable again.
+        Directory.CreateDirectory(Back())
+        File.WriteAllText(Back("otro"), "")
+        Publish(form, "otro")
+        Assert.True(Shows("No se pudo publicar built/otro"))
+        Assert.True(form.lbPools.Enabled)
+        Assert.Equal({"otro"}, Buttons(form))
+        Assert.True(File.Exists(Live("otro", "old.txt")))
+
+        ' A backup on another file system, where folders can't be moved: every w3wp process is
+        ' killed before the moves are tried again, then the user is warned.
+        File.Copy("/bin/sleep", Path.Combine(work, "w3wp"))
+        Dim w3wp = Process.Start(Path.Combine(work, "w3wp"), "20")
+        form.tbBack.Text = Directory.CreateDirectory(Path.Combine("/dev/shm", Path.GetFileName(work))).FullName
+        Publish(form, "otro")
+        Directory.Delete(form.tbBack.Text, True)
+        Assert.True(w3wp.HasExited)
+        Assert.True(Shows("No se pudieron mover todos los archivos"))
     End Sub
 
     <Fact>
@@ -257,6 +276,7 @@ Public Class FormMainTests
 
         Assert.True(Shows("Error en primer intento de actualizar la version"))
         Assert.True(Shows("No se pudo actualizar la version"))
+        Assert.False(Shows("off the UI thread"))
         Assert.Equal({"otro"}, Buttons(form))
     End Sub
 
