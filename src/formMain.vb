@@ -29,9 +29,6 @@ Public Class formMain
             mname = Environment.MachineName
         End If
 
-        Dim machineName As String
-
-        machineName = String.Empty
         Using mngr
             For Each app As ApplicationPool In mngr.ApplicationPools
                 If String.IsNullOrEmpty(app.Name) = False Then
@@ -78,7 +75,7 @@ Public Class formMain
                 ' example, "ventas:VENTAS01" maps ventas to VENTAS01, and in "a:b:c" everything
                 ' after the second colon is dropped. A site name repeated with a colon makes
                 ' ToDictionary throw, which lands in the outer Catch and closes the application.
-                versiones = listasitios.Where(Function(s) s.Contains(":")).Select(Function(s) s.Split(":".ToCharArray)).ToDictionary(Function(v) (v(0)), Function(v) (v(1)))
+                versiones = listasitios.Where(Function(s) s.Contains(":")).Select(Function(s) s.Split(":".ToCharArray)).ToDictionary(Function(v) v(0), Function(v) v(1))
                 inicial = False
             End If
 
@@ -571,7 +568,6 @@ WHERE LOWER(clave) = LOWER(:sitio)", con)
                         End Using
                         con.Close()
                     End Using
-                    ocbud = Nothing
                 Catch ex As Exception
                     ' The fallback repeats the same select-and-update over a full connect
                     ' descriptor instead of the "sitiosdb" alias. If the first attempt failed
@@ -621,8 +617,7 @@ WHERE LOWER(clave) = LOWER(:sitio)", con)
                             End Using
                             con.Close()
                         End Using
-                        ocbud = Nothing
-
+    
                     Catch ex1 As Exception
                         Me.Invoke(Sub() InformationBox.Show($"No se pudo actualizar la version de la aplicacion
 {x} en la tabla concentrador.origenes {ex1.Message}
