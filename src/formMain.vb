@@ -45,8 +45,8 @@ Public Class formMain
 
         Try
             Tag = False
-            Dim tempversiones = File.ReadAllText("publicados.json", New UTF8Encoding())
-            listasitios = JsonConvert.DeserializeObject(Of String())(tempversiones)
+            Dim json = File.ReadAllText("publicados.json", New UTF8Encoding())
+            listasitios = JsonConvert.DeserializeObject(Of String())(json)
             ' formMain_Load runs again after every publish to rebuild the buttons. This block runs
             ' only on the first load, so the chosen folders, the pool list and versiones stay as
             ' they are on later reloads.
@@ -108,8 +108,8 @@ Public Class formMain
 
             For Each sit As String In listasitios
                 btnt = New System.Windows.Forms.Button()
-                Dim stit As String = sit.Split(":".ToCharArray)(0)
-                btnt.Text = stit
+                Dim nombre As String = sit.Split(":".ToCharArray)(0)
+                btnt.Text = nombre
                 btnt.Parent = flpSitios
                 btnt.AutoSize = True
                 AddHandler btnt.Click, AddressOf btSitio_click
@@ -121,7 +121,7 @@ Public Class formMain
                     ' Preselects every pool whose name contains a listed site name, ignoring case.
                     ' For example, site "ventas" selects both "ventas" and "ventasApi". Selections
                     ' are never cleared here, so they add up across sites and across reloads.
-                    If lbPools.Items(i).ToString.ToLowerInvariant.Contains(stit.ToLowerInvariant) Then
+                    If lbPools.Items(i).ToString.ToLowerInvariant.Contains(nombre.ToLowerInvariant) Then
                         lbPools.SelectedIndices.Add(i)
                     End If
                 Next
@@ -201,7 +201,7 @@ Public Class formMain
 
     Private Async Sub btSitio_click(sender As Button, e As EventArgs)
 
-        Dim x As String = sender.Text
+        Dim sitio As String = sender.Text
         Dim back As String = Path.Combine(tbBack.Text, sender.Text)
         Dim dest As String = Path.Combine(tbDestino.Text, sender.Text)
         Dim pubb As String = Path.Combine("built", sender.Text)
@@ -499,7 +499,7 @@ Public Class formMain
             Dim regiis As String = "C:\Windows\Microsoft.NET\Framework\v4.0.30319\aspnet_regiis.exe"
             ' DataProtectionConfigurationProvider uses DPAPI, so the encrypted connectionStrings
             ' section can be read only on this machine.
-            Dim regArgs As String = $"-pe ""connectionStrings"" -app ""/{x}"" -prov ""DataProtectionConfigurationProvider"""
+            Dim regArgs As String = $"-pe ""connectionStrings"" -app ""/{sitio}"" -prov ""DataProtectionConfigurationProvider"""
             Dim scmd As String = $"{regiis} {regArgs}"
             Try
                 Dim noencrypt As Boolean
@@ -530,16 +530,16 @@ Public Class formMain
                                       "", "", InformationBoxInitialization.FromScopeAndParameters,
                                       InformationBoxButtons.OK, InformationBoxIcon.Warning))
             End Try
-            ' x is the untrimmed button text and must match the part before ":" exactly, including
+            ' sitio is the untrimmed button text and must match the part before ":" exactly, including
             ' case, for the version to be raised.
-            If versiones.ContainsKey(x) Then
+            If versiones.ContainsKey(sitio) Then
                 Try
-                    Dim ocbud = New OracleConnectionStringBuilder()
-                    ocbud.DataSource = "sitiosdb"
-                    ocbud.UserID = "concentrador"
-                    ocbud.Password = "<db-password>"
-                    ocbud.Pooling = False
-                    Using con As New OracleConnection(ocbud.ConnectionString)
+                    Dim ocsb = New OracleConnectionStringBuilder()
+                    ocsb.DataSource = "sitiosdb"
+                    ocsb.UserID = "concentrador"
+                    ocsb.Password = "<db-password>"
+                    ocsb.Pooling = False
+                    Using con As New OracleConnection(ocsb.ConnectionString)
                         con.Open()
                         Using sup As New OracleCommand("
 SELECT NVL (MAX (version_app), -1)
@@ -549,7 +549,7 @@ SELECT NVL (MAX (version_app), -1)
                             Using upd As New OracleCommand("
 UPDATE origenes SET version_app = version_app + 1
 WHERE LOWER(clave) = LOWER(:sitio)", con)
-                                sup.Parameters.Add(":sitio", versiones(x))
+                                sup.Parameters.Add(":sitio", versiones(sitio))
                                 Using oda As New OracleDataAdapter(sup)
                                     Using dt As New DataTable
                                         oda.Fill(dt)
@@ -559,7 +559,7 @@ WHERE LOWER(clave) = LOWER(:sitio)", con)
                                         ' UPDATE raises every row whose key matches
                                         ' case-insensitively.
                                         If dt.Rows(0)(0) > 0 Then
-                                            upd.Parameters.Add(":sitio", versiones(x))
+                                            upd.Parameters.Add(":sitio", versiones(sitio))
                                             upd.ExecuteNonQuery()
                                         End If
                                     End Using
@@ -574,13 +574,13 @@ WHERE LOWER(clave) = LOWER(:sitio)", con)
                     ' after its UPDATE had run, this attempt raises the version a second time.
                     Try
                         Me.Invoke(Sub() InformationBox.Show($"Error en primer intento de actualizar la version de la aplicacion
-{x} en la tabla concentrador.origenes {ex.Message}
+{sitio} en la tabla concentrador.origenes {ex.Message}
 se intentara con cadena hardcoded",
                                   "Advertencia",
                                   "", "", InformationBoxInitialization.FromScopeAndParameters,
                                   InformationBoxButtons.OK, InformationBoxIcon.Warning))
-                        Dim ocbud = New OracleConnectionStringBuilder()
-                        ocbud.DataSource = "(DESCRIPTION =
+                        Dim ocsb = New OracleConnectionStringBuilder()
+                        ocsb.DataSource = "(DESCRIPTION =
     (ADDRESS_LIST =
       (ADDRESS = (PROTOCOL = tcp)(HOST = 10.18.226.220)(PORT = 1521))
       (ADDRESS = (PROTOCOL = tcp)(HOST = 10.18.226.232)(PORT = 1521))
@@ -590,10 +590,10 @@ se intentara con cadena hardcoded",
       (SERVICE_NAME = dbprim.sitios.example)
     )
   )"
-                        ocbud.UserID = "concentrador"
-                        ocbud.Password = "<db-password>"
-                        ocbud.Pooling = False
-                        Using con As New OracleConnection(ocbud.ConnectionString)
+                        ocsb.UserID = "concentrador"
+                        ocsb.Password = "<db-password>"
+                        ocsb.Pooling = False
+                        Using con As New OracleConnection(ocsb.ConnectionString)
                             con.Open()
                             Using sup As New OracleCommand("
 SELECT NVL (MAX (version_app), 0)
@@ -603,12 +603,12 @@ SELECT NVL (MAX (version_app), 0)
                                 Using upd As New OracleCommand("
 UPDATE origenes SET version_app = version_app + 1
 WHERE LOWER(clave) = LOWER(:sitio)", con)
-                                    sup.Parameters.Add(":sitio", versiones(x))
+                                    sup.Parameters.Add(":sitio", versiones(sitio))
                                     Using oda As New OracleDataAdapter(sup)
                                         Using dt As New DataTable
                                             oda.Fill(dt)
                                             If dt.Rows(0)(0) > 0 Then
-                                                upd.Parameters.Add(":sitio", versiones(x))
+                                                upd.Parameters.Add(":sitio", versiones(sitio))
                                                 upd.ExecuteNonQuery()
                                             End If
                                         End Using
@@ -620,7 +620,7 @@ WHERE LOWER(clave) = LOWER(:sitio)", con)
     
                     Catch ex1 As Exception
                         Me.Invoke(Sub() InformationBox.Show($"No se pudo actualizar la version de la aplicacion
-{x} en la tabla concentrador.origenes {ex1.Message}
+{sitio} en la tabla concentrador.origenes {ex1.Message}
 Puede si asi lo desea Actualizarla Manualmente",
                                       "Alerta",
                                       "", "", InformationBoxInitialization.FromScopeAndParameters,
