@@ -617,7 +617,7 @@ WHERE LOWER(clave) = LOWER(:sitio)", con)
                             End Using
                             con.Close()
                         End Using
-    
+
                     Catch ex1 As Exception
                         Me.Invoke(Sub() InformationBox.Show($"No se pudo actualizar la version de la aplicacion
 {sitio} en la tabla concentrador.origenes {ex1.Message}
